@@ -1,7 +1,7 @@
 Imports System.Linq
 Imports System.Text
 Imports System.ComponentModel
-Imports EvlavelData
+Imports KeyhouseData
 
 ''' <summary>
 ''' Runs the exception log search and exposes handler totals and matching entries for binding. It
