@@ -4,6 +4,8 @@ Public Class ResourceTests
 
   <Theory>
   <InlineData("solutions.xml")>
+  <InlineData("ExceptionLogIndex.sql")>
+  <InlineData("ExceptionLogProcedure.sql")>
   Public Sub EachShippedResourceIsEmbedded(sName As String)
     Dim oBytes As Byte() = Globals.GetEmbeddedResourceBytes(sName)
     Assert.NotNull(oBytes)
