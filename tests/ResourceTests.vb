@@ -6,6 +6,9 @@ Public Class ResourceTests
   <InlineData("solutions.xml")>
   <InlineData("ExceptionLogIndex.sql")>
   <InlineData("ExceptionLogProcedure.sql")>
+  <InlineData("ExceptionLogOutput.xlsx")>
+  <InlineData("connectionsSA.xml")>
+  <InlineData("connectionsIS.xml")>
   Public Sub EachShippedResourceIsEmbedded(sName As String)
     Dim oBytes As Byte() = Globals.GetEmbeddedResourceBytes(sName)
     Assert.NotNull(oBytes)
