@@ -108,28 +108,30 @@ Public Class ExceptionInfo
     moExceptions = Nothing
     NotifyPropertyChanged("Exceptions")
 
-    If Not oDS Is Nothing Then
-      If Not oDS.Tables Is Nothing Then
-        If oDS.Tables.Count > 0 Then
-          moHandlers = ExceptionUser.GetData(oDS.Tables(0))
-          NotifyPropertyChanged("Handlers")
-        End If
+    Try
+      If Not oDS Is Nothing Then
+        If Not oDS.Tables Is Nothing Then
+          If oDS.Tables.Count > 0 Then
+            moHandlers = ExceptionUser.GetData(oDS.Tables(0))
+            NotifyPropertyChanged("Handlers")
+          End If
 
-        ' Only table 0 (handler totals) and table 4 (entries) are read. Tables 1 to 3 are ignored,
-        ' and either list stays Nothing if its table is absent.
-        If oDS.Tables.Count > 4 Then
-          moExceptions = ExceptionLogItem.GetData(oDS.Tables(4))
-          NotifyPropertyChanged("Exceptions")
+          ' Only table 0 (handler totals) and table 4 (entries) are read. Tables 1 to 3 are ignored,
+          ' and either list stays Nothing if its table is absent.
+          If oDS.Tables.Count > 4 Then
+            moExceptions = ExceptionLogItem.GetData(oDS.Tables(4))
+            NotifyPropertyChanged("Exceptions")
+          End If
         End If
       End If
-    End If
+    Finally
+      Try
+        oKH.Dispose()
+      Catch ex As Exception
 
-    Try
-      oKH.Dispose()
-    Catch ex As Exception
-
+      End Try
+      oKH = Nothing
     End Try
-    oKH = Nothing
   End Sub
 
   Public Sub New()
