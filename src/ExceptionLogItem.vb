@@ -49,7 +49,7 @@ Public Class ExceptionLogItem
         Else
           ' A problem with method="" applies to every method for this source and error code, so it
           ' is tried first.
-          If oProblemNode.SelectNodes("problem[@source=""" & msSource & """][@errorcode=""" & msErrorCode & """][@method=""""]").Count = 0 Then
+          If oProblemNode.SelectNodes("problem[@source=" & XPathLiteral(msSource) & "][@errorcode=" & XPathLiteral(msErrorCode) & "][@method=""""]").Count = 0 Then
             sSearchMethodName = String.Empty
             ' The procedure name takes priority. The method name is used only when the procedure
             ' name is empty.
@@ -71,7 +71,7 @@ Public Class ExceptionLogItem
             If String.IsNullOrEmpty(sSearchMethodName) Then
               mnHasSolutions = 2
             Else
-              If oProblemNode.SelectNodes("problem[@source=""" & msSource & """][@errorcode=""" & msErrorCode & """][@method=""" & sSearchMethodName & """]").Count = 0 Then
+              If oProblemNode.SelectNodes("problem[@source=" & XPathLiteral(msSource) & "][@errorcode=" & XPathLiteral(msErrorCode) & "][@method=" & XPathLiteral(sSearchMethodName) & "]").Count = 0 Then
                 mnHasSolutions = 2
               Else
                 mnHasSolutions = 1

@@ -68,4 +68,14 @@ Public Class Globals
     Return oRet
   End Function
 
+  ''' <summary>
+  ''' Quotes a value as an XPath string literal. XPath 1.0 has no escape character, so a value
+  ''' holding both kinds of quote is joined with concat().
+  ''' </summary>
+  Public Shared Function XPathLiteral(sValue As String) As String
+    If InStr(sValue, """") = 0 Then Return """" & sValue & """"
+    If InStr(sValue, "'") = 0 Then Return "'" & sValue & "'"
+    Return "concat(""" & sValue.Replace("""", """, '""', """) & """)"
+  End Function
+
 End Class

@@ -848,7 +848,7 @@ Public Class MainWindow
 
         ' Solutions recorded with an empty method attribute take priority; the method-specific
         ' lookup runs only when none of those match the source and error code.
-        If loMainElement.SelectNodes("problem[@source=""" + loExceptionLogItem.Source + """][@errorcode=""" + loExceptionLogItem.ErrorCode + """][@method=""""]").Count = 0 Then
+        If loMainElement.SelectNodes("problem[@source=" + XPathLiteral(loExceptionLogItem.Source) + "][@errorcode=" + XPathLiteral(loExceptionLogItem.ErrorCode) + "][@method=""""]").Count = 0 Then
 
             Dim lsMethod As String
 
@@ -875,12 +875,12 @@ Public Class MainWindow
 
             If Not String.IsNullOrEmpty(lsMethod) Then
 
-                If loMainElement.SelectNodes("problem[@source=""" + loExceptionLogItem.Source + """][@errorcode=""" + loExceptionLogItem.ErrorCode + """][@method=""" + lsMethod + """]").Count > 0 Then
+                If loMainElement.SelectNodes("problem[@source=" + XPathLiteral(loExceptionLogItem.Source) + "][@errorcode=" + XPathLiteral(loExceptionLogItem.ErrorCode) + "][@method=" + XPathLiteral(lsMethod) + "]").Count > 0 Then
 
                     Dim loElement As XmlElement
                     Dim loSolution As XmlAttribute
 
-                    For Each loElement In loMainElement.SelectNodes("problem[@source=""" + loExceptionLogItem.Source + """][@errorcode=""" + loExceptionLogItem.ErrorCode + """][@method=""" + lsMethod + """]")
+                    For Each loElement In loMainElement.SelectNodes("problem[@source=" + XPathLiteral(loExceptionLogItem.Source) + "][@errorcode=" + XPathLiteral(loExceptionLogItem.ErrorCode) + "][@method=" + XPathLiteral(lsMethod) + "]")
 
                         loSolution = loElement.Attributes.GetNamedItem("solution")
 
@@ -903,7 +903,7 @@ Public Class MainWindow
             Dim loElement As XmlElement
             Dim loSolution As XmlAttribute
 
-            For Each loElement In loMainElement.SelectNodes("problem[@source=""" + loExceptionLogItem.Source + """][@errorcode=""" + loExceptionLogItem.ErrorCode + """][@method=""""]")
+            For Each loElement In loMainElement.SelectNodes("problem[@source=" + XPathLiteral(loExceptionLogItem.Source) + "][@errorcode=" + XPathLiteral(loExceptionLogItem.ErrorCode) + "][@method=""""]")
 
                 loSolution = loElement.Attributes.GetNamedItem("solution")
 
