@@ -663,9 +663,9 @@ Public Class MainWindow
             tbDays.Text = mnSelectedDays.ToString
             Exit Sub
         Else
-            Dim lnTest As Decimal
+            Dim lnTest As Double
 
-            lnTest = CDec(tbDays.Text)
+            lnTest = CDbl(tbDays.Text)
 
             ' Rejects fractional values such as "2.5"; whole numbers written as "3.0" are
             ' accepted.
@@ -674,7 +674,7 @@ Public Class MainWindow
                 Exit Sub
             End If
 
-            If lnTest < 1 Then
+            If lnTest < 1 OrElse lnTest > Integer.MaxValue Then
                 tbDays.Text = mnSelectedDays.ToString
                 Exit Sub
             End If
