@@ -355,19 +355,20 @@ Public Class MainWindow
             lsOut = System.Text.Encoding.UTF8.GetString(GetEmbeddedResourceBytes("connectionsSA.xml"))
             ' %10 and %11 exist only in the template used when WindowsLogon is "0"; the other
             ' template needs only the shared placeholders below.
-            lsOut = lsOut.Replace("%11", Encryption.Decrypt(lokhData.TDF))
-            lsOut = lsOut.Replace("%10", Encryption.Decrypt(lokhData.Keyhouse))
+            lsOut = lsOut.Replace("%11", System.Security.SecurityElement.Escape(Encryption.Decrypt(lokhData.TDF)))
+            lsOut = lsOut.Replace("%10", System.Security.SecurityElement.Escape(Encryption.Decrypt(lokhData.Keyhouse)))
         Else
             lsOut = System.Text.Encoding.UTF8.GetString(GetEmbeddedResourceBytes("connectionsIS.xml"))
         End If
 
         lsOut = lsOut.Replace("%01", lokhData.KeyhouseServer)
-        lsOut = lsOut.Replace("%02", lokhData.KeyhouseDatabase)
+        lsOut = lsOut.Replace("%02", System.Security.SecurityElement.Escape(lokhData.KeyhouseDatabase))
+        lokhData.Dispose()
         lsOut = lsOut.Replace("%03", Environment.MachineName)
         If moSelectedHandler IsNot Nothing Then
             ' Values become SQL literals with single quotes doubled, or NULL when there is no
             ' filter, so the workbook queries use the same filters as the grid.
-            lsOut = lsOut.Replace("%04", "'" + moSelectedHandler.HandlerCode.Replace("'", "''") + "'")
+            lsOut = lsOut.Replace("%04", "'" + System.Security.SecurityElement.Escape(moSelectedHandler.HandlerCode.Replace("'", "''")) + "'")
         Else
             lsOut = lsOut.Replace("%04", "NULL")
         End If
@@ -377,12 +378,12 @@ Public Class MainWindow
         If String.IsNullOrEmpty(tbSource.Text) Then
             lsOut = lsOut.Replace("%08", "NULL")
         Else
-            lsOut = lsOut.Replace("%08", "'" + tbSource.Text.Replace("'", "''") + "'")
+            lsOut = lsOut.Replace("%08", "'" + System.Security.SecurityElement.Escape(tbSource.Text.Replace("'", "''")) + "'")
         End If
         If String.IsNullOrEmpty(tbSearch.Text) Then
             lsOut = lsOut.Replace("%09", "NULL")
         Else
-            lsOut = lsOut.Replace("%09", "'" + tbSearch.Text.Replace("'", "''") + "'")
+            lsOut = lsOut.Replace("%09", "'" + System.Security.SecurityElement.Escape(tbSearch.Text.Replace("'", "''")) + "'")
         End If
 
         loZipFile.UpdateEntry("xl\connections.xml", System.Text.Encoding.UTF8.GetBytes(lsOut))
@@ -456,6 +457,7 @@ Public Class MainWindow
         loZipFile.UpdateEntry("xl\sharedStrings.xml", loXmlDocument.OuterXml)
 
         loZipFile.Save()
+        loZipFile.Dispose()
 
         Dim lnSessionId As Integer = 0
         Dim loProcess As Process = Nothing
@@ -482,7 +484,6 @@ Public Class MainWindow
             For Each loMainProcess In laProcesses
                 If loMainProcess.SessionId = lnSessionId Then
                     lodictExcel.Add(loMainProcess.Id, loMainProcess)
-                    SetForegroundWindow(loMainProcess.MainWindowHandle)
                 End If
             Next
 
