@@ -48,50 +48,50 @@ Public Class ExceptionInfo
     If oKH Is Nothing Then Exit Sub
 
     'execute the sp
-    Dim pSessionParams As OleDb.OleDbParameter = New OleDb.OleDbParameter("@HANDLER", OleDb.OleDbType.VarChar, 10)
-    Dim pSessionParams1 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Logon", OleDb.OleDbType.VarChar, 100)
-    Dim pSessionParams2 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@DAYS", OleDb.OleDbType.Integer)
-    Dim pSessionParams3 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@LogonType", OleDb.OleDbType.VarChar, 100)
-    Dim pSessionParam4 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Source", OleDb.OleDbType.VarChar, 200)
-    Dim pSessionParam5 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Search", OleDb.OleDbType.VarChar, 200)
-    Dim pSessionParam6 As OleDb.OleDbParameter = New OleDb.OleDbParameter("@WithSelectors", OleDb.OleDbType.Boolean)
+    Dim pHandler As OleDb.OleDbParameter = New OleDb.OleDbParameter("@HANDLER", OleDb.OleDbType.VarChar, 10)
+    Dim pLogon As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Logon", OleDb.OleDbType.VarChar, 100)
+    Dim pDays As OleDb.OleDbParameter = New OleDb.OleDbParameter("@DAYS", OleDb.OleDbType.Integer)
+    Dim pLogonType As OleDb.OleDbParameter = New OleDb.OleDbParameter("@LogonType", OleDb.OleDbType.VarChar, 100)
+    Dim pSource As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Source", OleDb.OleDbType.VarChar, 200)
+    Dim pSearch As OleDb.OleDbParameter = New OleDb.OleDbParameter("@Search", OleDb.OleDbType.VarChar, 200)
+    Dim pWithSelectors As OleDb.OleDbParameter = New OleDb.OleDbParameter("@WithSelectors", OleDb.OleDbType.Boolean)
 
     If sHandler Is Nothing Then
-      pSessionParams.Value = DBNull.Value
+      pHandler.Value = DBNull.Value
     Else
-      pSessionParams.Value = sHandler
+      pHandler.Value = sHandler
     End If
     If sLogon Is Nothing Then
-      pSessionParams1.Value = DBNull.Value
+      pLogon.Value = DBNull.Value
     Else
-      pSessionParams1.Value = sLogon
+      pLogon.Value = sLogon
     End If
 
-    pSessionParams2.Value = nDays
+    pDays.Value = nDays
 
     If sLogonType Is Nothing Then
-      pSessionParams3.Value = DBNull.Value
+      pLogonType.Value = DBNull.Value
     Else
-      pSessionParams3.Value = sLogonType
+      pLogonType.Value = sLogonType
     End If
 
     If sSource Is Nothing Then
-      pSessionParam4.Value = DBNull.Value
+      pSource.Value = DBNull.Value
     Else
-      pSessionParam4.Value = sSource
+      pSource.Value = sSource
     End If
 
     If sSearch Is Nothing Then
-      pSessionParam5.Value = DBNull.Value
+      pSearch.Value = DBNull.Value
     Else
-      pSessionParam5.Value = sSearch
+      pSearch.Value = sSearch
     End If
 
-    pSessionParam6.Value = True
+    pWithSelectors.Value = True
 
     ' Seven entries (upper bound 6). Keep this order in step with the procedure's parameter list,
     ' because OLE DB matches parameters by position.
-    Dim sqlParams As OleDb.OleDbParameter() = New OleDb.OleDbParameter(6) {pSessionParams, pSessionParams1, pSessionParams2, pSessionParams3, pSessionParam4, pSessionParam5, pSessionParam6}
+    Dim sqlParams As OleDb.OleDbParameter() = New OleDb.OleDbParameter(6) {pHandler, pLogon, pDays, pLogonType, pSource, pSearch, pWithSelectors}
 
     Try
       ' A failed call leaves oDS as Nothing, so both lists end up cleared.
