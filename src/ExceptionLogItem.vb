@@ -38,7 +38,7 @@ Public Class ExceptionLogItem
       If mnHasSolutions = 0 Then
         Dim oProblemNode As Xml.XmlNode = Nothing
         Dim sSearchMethodName As String
-        Dim nDotPos As Integer
+        Dim nEndBracket As Integer
         Try
           oProblemNode = ExceptionInfo.moSolutions.SelectSingleNode("solutions")
         Catch ex As Exception
@@ -50,7 +50,6 @@ Public Class ExceptionLogItem
           ' A problem with method="" applies to every method for this source and error code, so it
           ' is tried first.
           If oProblemNode.SelectNodes("problem[@source=" & XPathLiteral(msSource) & "][@errorcode=" & XPathLiteral(msErrorCode) & "][@method=""""]").Count = 0 Then
-            sSearchMethodName = String.Empty
             ' The procedure name takes priority. The method name is used only when the procedure
             ' name is empty.
             sSearchMethodName = msProcedureName
@@ -60,11 +59,11 @@ Public Class ExceptionLogItem
               ' at index 5 skips the "]" of "[dbo]", so "[dbo].[Name] extra" becomes
               ' "[dbo].[Name]".
               If sSearchMethodName.IndexOf("[dbo].[") = 0 Then
-                nDotPos = sSearchMethodName.IndexOf("]", 5)
-                If nDotPos < 0 Then
+                nEndBracket = sSearchMethodName.IndexOf("]", 5)
+                If nEndBracket < 0 Then
                   sSearchMethodName = String.Empty
                 Else
-                  sSearchMethodName = sSearchMethodName.Substring(0, nDotPos + 1)
+                  sSearchMethodName = sSearchMethodName.Substring(0, nEndBracket + 1)
                 End If
               End If
             End If
@@ -76,7 +75,7 @@ Public Class ExceptionLogItem
               Else
                 mnHasSolutions = 1
               End If
-              End If
+            End If
           Else
             mnHasSolutions = 1
           End If

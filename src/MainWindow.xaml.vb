@@ -853,8 +853,6 @@ Public Class MainWindow
 
             Dim lsMethod As String
 
-            lsMethod = String.Empty
-
             ' ProcedureName is preferred; MethodName is used only when it is empty, and a
             ' "[dbo].[...]" name is cut down to schema and object name.
             lsMethod = loExceptionLogItem.ProcedureName
