@@ -21,17 +21,17 @@ Public Class MainWindow
 
     Public Sub New()
 
-        Dim moKeyhouseData As KeyhouseData.KHData = Nothing
+        Dim loKeyhouseData As KeyhouseData.KHData = Nothing
 
         Try
 
-            moKeyhouseData = New KeyHouseData.KHData
+            loKeyhouseData = New KeyhouseData.KHData
 
         Catch
             ' NOP
         End Try
 
-        If moKeyhouseData Is Nothing Then
+        If loKeyhouseData Is Nothing Then
             ' End stops the process at once, so no window is created.
             MsgBox("Cannot establish a database connection. Please ensure that your Keyhouse application is running successfully on this machine.", MsgBoxStyle.Exclamation, "Cannot proceed")
             End
@@ -50,7 +50,7 @@ Public Class MainWindow
 
         Try
 
-            lnResult = moKeyhouseData.ExecuteStatement(lsIndexSQL, True)
+            lnResult = loKeyhouseData.ExecuteStatement(lsIndexSQL, True)
 
         Catch ex As Exception
 
@@ -78,7 +78,7 @@ Public Class MainWindow
 
         Try
 
-            lnResult = moKeyhouseData.ExecuteStatement(lsProcedureSQL, True)
+            lnResult = loKeyhouseData.ExecuteStatement(lsProcedureSQL, True)
 
         Catch ex As Exception
 
@@ -104,13 +104,13 @@ Public Class MainWindow
 
             ' The connection is needed only for the setup statements and is disposed before the
             ' window is built.
-            moKeyhouseData.Dispose()
+            loKeyhouseData.Dispose()
 
         Catch
             ' NOP
         End Try
 
-        moKeyhouseData = Nothing
+        loKeyhouseData = Nothing
 
         InitializeComponent()
 
