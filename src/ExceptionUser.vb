@@ -6,7 +6,7 @@ Public Class ExceptionUser
   Implements INotifyPropertyChanged
   Private msHandlerCode As String
   Private msUser As String
-  Private mnTotal As String
+  Private mnTotal As Integer
   Public Event PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
   Public Property HandlerCode As String
