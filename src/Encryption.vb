@@ -32,7 +32,6 @@ Public NotInheritable Class Encryption
 
   Public Shared Function Encrypt(plaintext As String) As String
     Dim plainTextBytes As Byte()
-    Dim encrypted As Byte()
     Dim memoryStream As MemoryStream
     Dim cryptoStream As CryptoStream
     Dim rijndaelManaged As RijndaelManaged
@@ -91,7 +90,7 @@ Public NotInheritable Class Encryption
     cryptoStream = New CryptoStream(memoryStream, decryptor, CryptoStreamMode.Read)
     ' Padding only adds bytes, so the ciphertext length is an upper bound on the plaintext. Only
     ' the count actually read is decoded.
-    decryptedBytes = New [Byte](cipherTextBytes.Length - 1) {}
+    decryptedBytes = New Byte(cipherTextBytes.Length - 1) {}
     decryptedByteCount = cryptoStream.Read(decryptedBytes, 0, decryptedBytes.Length)
     memoryStream.Close()
     cryptoStream.Close()
